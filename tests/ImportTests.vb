@@ -1,0 +1,141 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Windows.Forms
+Imports Mono.Data.Sqlite
+Imports Xunit
+Imports ImportPlayerParticipationXML
+Imports StandIn = SqlServerStandIn.SqlServerStandIn
+
+Public Class ImportTests
+
+    Private Shared ReadOnly XmlPath As String = Path.GetFullPath("PlayerParticipation.xml")
+    Private ReadOnly dbFile As String = Path.GetTempFileName()
+    Private ReadOnly server As String
+
+    Public Sub New()
+        ' A fresh stand-in database on a free port of 127.0.0.1 for each test.
+        server = "127.0.0.1," & New StandIn("PP", dbFile, Path.GetFullPath("PlayerParticipation.sql")).Start(0)
+    End Sub
+
+    <Fact>
+    Public Sub EmptyServerIsReported()
+        Dim form As ImportPPXML = ShowForm("", XmlPath)
+        Assert.Equal({"Missing Input Data", "Database Server is missing."}, ClickAndReadMessage(form, "Button1"))
+        Assert.Equal(0, Rows("SELECT * FROM Game").Count)
+    End Sub
+
+    <Fact>
+    Public Sub ImportDataFillsTheDatabase()
+        Dim form As ImportPPXML = ShowForm(server, XmlPath)
+        Assert.Equal("Done Importing Data!", ClickAndReadMessage(form, "Button1")(1))
+
+        Assert.Equal({"29000|PIT|MIA"}, Rows("SELECT GameKey, HomeClubCode, VisitClubCode FROM Game"))
+        Assert.Equal({"North|12", "South|-3", "East|0", "West|7"}, Rows("SELECT EndZone, [Offset] FROM Game_Offset ORDER BY rowid"))
+        ' MatchedWithImage and IsMCPlay: "true" and "1" give 1, "false" 0, absent NULL; VideoType is in no row.
+        Assert.Equal({"36|1|0|NULL|J.Reed kicks 65 yards to MIA 0, O'Neil returns.", "58|1|NULL|NULL|NULL"},
+                     Rows("SELECT PlayId, MatchedWithImage, IsMCPlay, VideoType, PlayDescription FROM Game_Play ORDER BY PlayId"))
+        ' QB in any case gives QB; else cut before the first "/", else "\", else "-"; else the whole value.
+        Assert.Equal({"qb/wr|QB", "DE-OLB/LB|DE-OLB", "G\T|G", "T-G|T", "WR|WR"},
+                     Rows("SELECT Position, DelimitedPos FROM Game_Roster ORDER BY UniformNumber"))
+        Assert.Equal({"36|MIA|" & CStr(CDate("2006-09-08")), "58|PIT|NULL"},
+                     Rows("SELECT PlayId, ClubCode, CAST(InsertDate AS text) FROM Game_Play_Player ORDER BY PlayId"))
+    End Sub
+
+    <Fact>
+    Public Sub ReimportReplacesTheGame()
+        Dim form As ImportPPXML = ShowForm(server, XmlPath)
+        ClickAndReadMessage(form, "Button1")
+        ' The same game again, its Game row without a WestOffset column.
+        form.Controls("txtXMLPath").Text = Path.GetTempFileName()
+        File.WriteAllText(form.Controls("txtXMLPath").Text, File.ReadAllText(XmlPath).Replace("<WestOffset>7</WestOffset>", ""))
+        Assert.Equal("Done Importing Data!", ClickAndReadMessage(form, "Button1")(1))
+
+        Assert.Equal({"1|3|2|5|2"}, Rows("SELECT (SELECT COUNT(*) FROM Game), (SELECT COUNT(*) FROM Game_Offset), " &
+                     "(SELECT COUNT(*) FROM Game_Play), (SELECT COUNT(*) FROM Game_Roster), (SELECT COUNT(*) FROM Game_Play_Player)"))
+    End Sub
+
+    <Fact>
+    Public Sub FiveArgumentsImportUnattendedAndEnd()
+        Dim program As Process = Start(server, "PP", "sa", "secret", XmlPath)
+        Assert.True(program.WaitForExit(60000), "the unattended run did not end")
+        Assert.Equal(2, Rows("SELECT * FROM Game_Play").Count)
+    End Sub
+
+    <Fact>
+    Public Sub BrowsePutsTheChosenFileIntoThePathField()
+        Dim form As ImportPPXML = ShowForm(server, "")
+        Dim title As String = Nothing
+        Dim timer As New Timer With {.Interval = 200}
+        AddHandler timer.Tick, Sub()
+                                   For Each dialog As Form In Application.OpenForms
+                                       If TypeOf dialog IsNot ImportPPXML Then
+                                           timer.Stop()
+                                           title = dialog.Text
+                                           dialog.Controls.OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso Not c.Text.StartsWith("XML files")).Text = XmlPath
+                                           dialog.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
+                                           Exit For
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        CType(form.Controls("btnBrowse"), Button).PerformClick()
+        Assert.Equal("Select the Player Participation XML file to Import", title)
+        Assert.Equal(XmlPath, form.Controls("txtXMLPath").Text)
+    End Sub
+
+    Private Shared Function ShowForm(ByVal server As String, ByVal xmlPath As String) As ImportPPXML
+        Dim form As New ImportPPXML
+        form.Show()
+        form.Controls("txtDBServer").Text = server
+        form.Controls("txtDBName").Text = "PP"
+        form.Controls("txtUName").Text = "sa"
+        form.Controls("txtUPwd").Text = "secret"
+        form.Controls("txtXMLPath").Text = xmlPath
+        Return form
+    End Function
+
+    ''' <summary>Clicks the button and returns the caption and text of the message box it shows, closing it.</summary>
+    Private Shared Function ClickAndReadMessage(ByVal form As Form, ByVal button As String) As String()
+        Dim seen As String() = Nothing
+        Dim timer As New Timer With {.Interval = 100}
+        AddHandler timer.Tick, Sub()
+                                   For Each box As Form In Application.OpenForms
+                                       If TypeOf box IsNot ImportPPXML Then
+                                           timer.Stop()
+                                           seen = {box.Text, CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))}
+                                           box.Close()
+                                           Exit For
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        CType(form.Controls(button), Button).PerformClick()
+        timer.Stop()
+        Return seen
+    End Function
+
+    Private Shared Function Start(ByVal ParamArray arguments As String()) As Process
+        Dim info As New ProcessStartInfo("mono", """" & GetType(ImportPPXML).Assembly.Location & """ """ & String.Join(""" """, arguments) & """")
+        info.UseShellExecute = False
+        Return Process.Start(info)
+    End Function
+
+    ''' <summary>The rows of a query on the stand-in's SQLite file, columns joined by "|", NULL as NULL.</summary>
+    Private Function Rows(ByVal sql As String) As List(Of String)
+        Dim result As New List(Of String)
+        Using connection As New SqliteConnection("Data Source=" & dbFile), cmd As New SqliteCommand(sql, connection)
+            connection.Open()
+            Using reader As SqliteDataReader = cmd.ExecuteReader()
+                While reader.Read()
+                    Dim values(reader.FieldCount - 1) As String
+                    For i As Integer = 0 To reader.FieldCount - 1
+                        values(i) = If(reader.IsDBNull(i), "NULL", Convert.ToString(reader.GetValue(i)))
+                    Next
+                    result.Add(String.Join("|", values))
+                End While
+            End Using
+        End Using
+        Return result
+    End Function
+
+End Class
