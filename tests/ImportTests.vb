@@ -1,4 +1,5 @@
 Imports System.Diagnostics
+Imports System.Drawing
 Imports System.IO
 Imports System.Windows.Forms
 Imports Mono.Data.Sqlite
@@ -7,10 +8,12 @@ Imports ImportPlayerParticipationXML
 Imports StandIn = SqlServerStandIn.SqlServerStandIn
 
 Public Class ImportTests
+    Implements IDisposable
 
     Private Shared ReadOnly XmlPath As String = Path.GetFullPath("PlayerParticipation.xml")
     Private ReadOnly dbFile As String = Path.GetTempFileName()
     Private ReadOnly server As String
+    Private ReadOnly form As New ImportPPXML
 
     Public Sub New()
         ' A fresh stand-in database on a free port of 127.0.0.1 for each test.
@@ -19,15 +22,15 @@ Public Class ImportTests
 
     <Fact>
     Public Sub EmptyServerIsReported()
-        Dim form As ImportPPXML = ShowForm("", XmlPath)
-        Assert.Equal({"Missing Input Data", "Database Server is missing."}, ClickAndReadMessage(form, "Button1"))
+        ShowForm("", XmlPath)
+        Assert.Equal({"Missing Input Data", "Database Server is missing."}, ClickAndReadMessage("Button1"))
         Assert.Equal(0, Rows("SELECT * FROM Game").Count)
     End Sub
 
     <Fact>
     Public Sub ImportDataFillsTheDatabase()
-        Dim form As ImportPPXML = ShowForm(server, XmlPath)
-        Assert.Equal("Done Importing Data!", ClickAndReadMessage(form, "Button1")(1))
+        ShowForm(server, XmlPath)
+        Assert.Equal("Done Importing Data!", ClickAndReadMessage("Button1")(1))
 
         Assert.Equal({"29000|PIT|MIA"}, Rows("SELECT GameKey, HomeClubCode, VisitClubCode FROM Game"))
         Assert.Equal({"North|12", "South|-3", "East|0", "West|7"}, Rows("SELECT EndZone, [Offset] FROM Game_Offset ORDER BY rowid"))
@@ -43,12 +46,12 @@ Public Class ImportTests
 
     <Fact>
     Public Sub ReimportReplacesTheGame()
-        Dim form As ImportPPXML = ShowForm(server, XmlPath)
-        ClickAndReadMessage(form, "Button1")
+        ShowForm(server, XmlPath)
+        ClickAndReadMessage("Button1")
         ' The same game again, its Game row without a WestOffset column.
         form.Controls("txtXMLPath").Text = Path.GetTempFileName()
         File.WriteAllText(form.Controls("txtXMLPath").Text, File.ReadAllText(XmlPath).Replace("<WestOffset>7</WestOffset>", ""))
-        Assert.Equal("Done Importing Data!", ClickAndReadMessage(form, "Button1")(1))
+        Assert.Equal("Done Importing Data!", ClickAndReadMessage("Button1")(1))
 
         Assert.Equal({"1|3|2|5|2"}, Rows("SELECT (SELECT COUNT(*) FROM Game), (SELECT COUNT(*) FROM Game_Offset), " &
                      "(SELECT COUNT(*) FROM Game_Play), (SELECT COUNT(*) FROM Game_Roster), (SELECT COUNT(*) FROM Game_Play_Player)"))
@@ -63,7 +66,7 @@ Public Class ImportTests
 
     <Fact>
     Public Sub BrowsePutsTheChosenFileIntoThePathField()
-        Dim form As ImportPPXML = ShowForm(server, "")
+        ShowForm(server, "")
         Dim title As String = Nothing
         Dim timer As New Timer With {.Interval = 200}
         AddHandler timer.Tick, Sub()
@@ -83,19 +86,34 @@ Public Class ImportTests
         Assert.Equal(XmlPath, form.Controls("txtXMLPath").Text)
     End Sub
 
-    Private Shared Function ShowForm(ByVal server As String, ByVal xmlPath As String) As ImportPPXML
-        Dim form As New ImportPPXML
+    <Fact>
+    Public Sub TheWindowOpensAndExitEndsTheProgram()
+        Dim program As Process = Start()
+        Dim window As String = Xdotool("search --sync --onlyvisible --name ""Import Player Participation XML""")
+        ' The middle of the Exit button, scaled from the designed client size to the window's size.
+        Dim exitButton As Rectangle = form.Controls("btnExit").Bounds
+        Dim size As String() = Xdotool("getwindowgeometry --shell " & window).Split(ControlChars.Lf)
+        Dim x As Integer = (exitButton.X + exitButton.Width \ 2) * CInt(size(3).Split("="c)(1)) \ form.ClientSize.Width
+        Dim y As Integer = (exitButton.Y + exitButton.Height \ 2) * CInt(size(4).Split("="c)(1)) \ form.ClientSize.Height
+        Xdotool("mousemove --window " & window & " " & x & " " & y & " click 1")
+        Assert.True(program.WaitForExit(30000), "Exit did not end the program")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        form.Dispose()
+    End Sub
+
+    Private Sub ShowForm(ByVal server As String, ByVal xmlPath As String)
         form.Show()
         form.Controls("txtDBServer").Text = server
         form.Controls("txtDBName").Text = "PP"
         form.Controls("txtUName").Text = "sa"
         form.Controls("txtUPwd").Text = "secret"
         form.Controls("txtXMLPath").Text = xmlPath
-        Return form
-    End Function
+    End Sub
 
     ''' <summary>Clicks the button and returns the caption and text of the message box it shows, closing it.</summary>
-    Private Shared Function ClickAndReadMessage(ByVal form As Form, ByVal button As String) As String()
+    Private Function ClickAndReadMessage(ByVal button As String) As String()
         Dim seen As String() = Nothing
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick, Sub()
@@ -109,15 +127,27 @@ Public Class ImportTests
                                    Next
                                End Sub
         timer.Start()
-        CType(form.Controls(button), Button).PerformClick()
-        timer.Stop()
+        Try
+            CType(form.Controls(button), Button).PerformClick()
+        Finally
+            timer.Stop()
+        End Try
         Return seen
     End Function
 
     Private Shared Function Start(ByVal ParamArray arguments As String()) As Process
-        Dim info As New ProcessStartInfo("mono", """" & GetType(ImportPPXML).Assembly.Location & """ """ & String.Join(""" """, arguments) & """")
+        Dim info As New ProcessStartInfo("mono", String.Join(" ", {GetType(ImportPPXML).Assembly.Location}.Concat(arguments).Select(Function(a) """" & a & """")))
         info.UseShellExecute = False
         Return Process.Start(info)
+    End Function
+
+    Private Shared Function Xdotool(ByVal arguments As String) As String
+        Dim info As New ProcessStartInfo("timeout", "20 xdotool " & arguments)
+        info.UseShellExecute = False
+        info.RedirectStandardOutput = True
+        Using tool As Process = Process.Start(info)
+            Return tool.StandardOutput.ReadToEnd().Trim()
+        End Using
     End Function
 
     ''' <summary>The rows of a query on the stand-in's SQLite file, columns joined by "|", NULL as NULL.</summary>
