@@ -68,20 +68,11 @@ Public Class ImportTests
     Public Sub BrowsePutsTheChosenFileIntoThePathField()
         ShowForm(server, "")
         Dim title As String = Nothing
-        Dim timer As New Timer With {.Interval = 200}
-        AddHandler timer.Tick, Sub()
-                                   For Each dialog As Form In Application.OpenForms
-                                       If TypeOf dialog IsNot ImportPPXML Then
-                                           timer.Stop()
-                                           title = dialog.Text
-                                           dialog.Controls.OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso Not c.Text.StartsWith("XML files")).Text = XmlPath
-                                           dialog.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
-                                           Exit For
-                                       End If
-                                   Next
-                               End Sub
-        timer.Start()
-        CType(form.Controls("btnBrowse"), Button).PerformClick()
+        ClickAndHandleDialog("btnBrowse", Sub(dialog)
+                                              title = dialog.Text
+                                              dialog.Controls.OfType(Of ComboBox).First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso Not c.Text.StartsWith("XML files")).Text = XmlPath
+                                              dialog.Controls.OfType(Of Button).First(Function(b) b.Text = "Open").PerformClick()
+                                          End Sub)
         Assert.Equal("Select the Player Participation XML file to Import", title)
         Assert.Equal(XmlPath, form.Controls("txtXMLPath").Text)
     End Sub
@@ -115,13 +106,21 @@ Public Class ImportTests
     ''' <summary>Clicks the button and returns the caption and text of the message box it shows, closing it.</summary>
     Private Function ClickAndReadMessage(ByVal button As String) As String()
         Dim seen As String() = Nothing
+        ClickAndHandleDialog(button, Sub(box)
+                                         seen = {box.Text, CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))}
+                                         box.Close()
+                                     End Sub)
+        Return seen
+    End Function
+
+    ''' <summary>Clicks the button and hands the modal form that it opens to handle, from a timer.</summary>
+    Private Sub ClickAndHandleDialog(ByVal button As String, ByVal handle As Action(Of Form))
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick, Sub()
-                                   For Each box As Form In Application.OpenForms
-                                       If TypeOf box IsNot ImportPPXML Then
+                                   For Each dialog As Form In Application.OpenForms
+                                       If TypeOf dialog IsNot ImportPPXML Then
                                            timer.Stop()
-                                           seen = {box.Text, CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))}
-                                           box.Close()
+                                           handle(dialog)
                                            Exit For
                                        End If
                                    Next
@@ -132,8 +131,7 @@ Public Class ImportTests
         Finally
             timer.Stop()
         End Try
-        Return seen
-    End Function
+    End Sub
 
     Private Shared Function Start(ByVal ParamArray arguments As String()) As Process
         Dim info As New ProcessStartInfo("mono", String.Join(" ", {GetType(ImportPPXML).Assembly.Location}.Concat(arguments).Select(Function(a) """" & a & """")))
