@@ -56,192 +56,196 @@ Public Class ImportPPXML
             ";Connect Timeout=15;Packet Size=4096")
 
         If Me.txtDBServer.Text = "" Then
+            FS.Close()
             MsgBox("Database Server is missing.", MsgBoxStyle.Exclamation, "Missing Input Data")
             Exit Sub
         End If
 
         dsPPState = New DataSet
-        dsPPState.ReadXml(FS)
-        FS.Close()
+        Try
+            dsPPState.ReadXml(FS)
+        Finally
+            FS.Close()
+        End Try
 
         'delete existing data for this game
         MyConnection.Open()
+        Try
+            ' Only the first Game row is read. Its GameKey drives the delete and every insert below.
+            ' An empty Game table throws here.
+            row = dsPPState.Tables("Game").Rows(0)
+            strVisitClub = row("VisitClubCode")
+            strHomeClub = row("HomeClubCode")
 
-        ' Only the first Game row is read. Its GameKey drives the delete and every insert below.
-        ' An empty Game table throws here.
-        row = dsPPState.Tables("Game").Rows(0)
-        strVisitClub = row("VisitClubCode")
-        strHomeClub = row("HomeClubCode")
+            gameKey = row("GameKey")
 
-        gameKey = row("GameKey")
-
-        ' The game's existing data is deleted before anything is inserted, so re-importing a file
-        ' replaces its rows. Each statement commits on its own, so an exception later leaves only
-        ' the rows inserted so far.
-        cmd = New SqlCommand("p_delGame", MyConnection)
-        cmd.CommandType = CommandType.StoredProcedure
-        cmd.Parameters.AddWithValue("@GameKey", gameKey)
-        cmd.ExecuteNonQuery()
-
-        'Insert Game
-        cmd = New SqlCommand("p_insertGame", MyConnection)
-        cmd.CommandType = CommandType.StoredProcedure
-        cmd.Parameters.AddWithValue("@GameKey", gameKey)
-        cmd.Parameters.AddWithValue("@HomeClubCode", strHomeClub)
-        cmd.Parameters.AddWithValue("@VisitClubCode", strVisitClub)
-        ' The date goes to the procedure as text, formatted by the current culture.
-        cmd.Parameters.AddWithValue("@GameDate", CStr(CDate(row("GameDate"))))
-        cmd.ExecuteNonQuery()
-
-        'Insert Offsets
-        If doesColumnExist(dsPPState, "Game", "NorthOffset") Then
-            cmd = NewOffsetCommand(MyConnection, gameKey, "North", row("NorthOffset"))
-            cmd.ExecuteNonQuery()
-        End If
-        If doesColumnExist(dsPPState, "Game", "SouthOffset") Then
-            cmd = NewOffsetCommand(MyConnection, gameKey, "South", row("SouthOffset"))
-            cmd.ExecuteNonQuery()
-        End If
-        If doesColumnExist(dsPPState, "Game", "EastOffset") Then
-            cmd = NewOffsetCommand(MyConnection, gameKey, "East", row("EastOffset"))
-            cmd.ExecuteNonQuery()
-        End If
-        If doesColumnExist(dsPPState, "Game", "WestOffset") Then
-            cmd = NewOffsetCommand(MyConnection, gameKey, "West", row("WestOffset"))
-            cmd.ExecuteNonQuery()
-        End If
-
-        'Insert Game_Plays
-        For x = 0 To dsPPState.Tables("Game_Plays").Rows.Count - 1
-            row = dsPPState.Tables("Game_Plays").Rows(x)
-            play_id = GetColumnValue(dsPPState, row, "Game_Plays", "PlayId")
-            play_seq = GetColumnValue(dsPPState, row, "Game_Plays", "Sequence")
-            play_type = GetColumnValue(dsPPState, row, "Game_Plays", "PlayType")
-            vi = GetColumnValue(dsPPState, row, "Game_Plays", "VideoType")
-            down = GetColumnValue(dsPPState, row, "Game_Plays", "Down")
-            togo = GetColumnValue(dsPPState, row, "Game_Plays", "YardsToGo")
-            yard_line = GetColumnValue(dsPPState, row, "Game_Plays", "YardLine")
-            play_desc = GetColumnValue(dsPPState, row, "Game_Plays", "PlayDescription")
-            play_clocktime = GetColumnValue(dsPPState, row, "Game_Plays", "ClockTime")
-            play_quarter = GetColumnValue(dsPPState, row, "Game_Plays", "Quarter")
-            play_pc_team = GetColumnValue(dsPPState, row, "Game_Plays", "PossessionTeam")
-            play_pre_pbp = GetColumnValue(dsPPState, row, "Game_Plays", "PrePlayByPlay")
-            play_tod = GetColumnValue(dsPPState, row, "Game_Plays", "TimeOfDay")
-            matched = GetColumnValue(dsPPState, row, "Game_Plays", "MatchedWithImage")
-            ' Columns are inferred as text without a schema. For example, "true" or "1" becomes 1
-            ' and "false" becomes 0, while null stays DBNull.
-            If Not IsDBNull(matched) Then 'convert bit to int
-                matched = IIf(CBool(matched), 1, 0)
-            End If
-            playIndex = GetColumnValue(dsPPState, row, "Game_Plays", "Index")
-            isMC = GetColumnValue(dsPPState, row, "Game_Plays", "IsMCPlay")
-            If Not IsDBNull(isMC) Then 'convert bit to int
-                isMC = IIf(CBool(isMC), 1, 0)
-            End If
-            cmd = New SqlCommand("p_insertGame_Play", MyConnection)
+            ' The game's existing data is deleted before anything is inserted, so re-importing a file
+            ' replaces its rows. Each statement commits on its own, so an exception later leaves only
+            ' the rows inserted so far.
+            cmd = New SqlCommand("p_delGame", MyConnection)
             cmd.CommandType = CommandType.StoredProcedure
             cmd.Parameters.AddWithValue("@GameKey", gameKey)
-            cmd.Parameters.AddWithValue("@PlayId", play_id)
-            cmd.Parameters.AddWithValue("@Sequence", play_seq)
-            cmd.Parameters.AddWithValue("@PlayType", play_type)
-            cmd.Parameters.AddWithValue("@VideoType", vi)
-            cmd.Parameters.AddWithValue("@Down", down)
-            cmd.Parameters.AddWithValue("@YardsToGo", togo)
-            cmd.Parameters.AddWithValue("@YardLine", yard_line)
-            cmd.Parameters.AddWithValue("@PlayDescription", play_desc)
-            cmd.Parameters.AddWithValue("@ClockTime", play_clocktime)
-            cmd.Parameters.AddWithValue("@Quarter", play_quarter)
-            cmd.Parameters.AddWithValue("@PossessionTeam", play_pc_team)
-            cmd.Parameters.AddWithValue("@PrePlayByPlay", play_pre_pbp)
-            cmd.Parameters.AddWithValue("@TimeOfDay", play_tod)
-            cmd.Parameters.AddWithValue("@MatchedWithImage", matched)
-            cmd.Parameters.AddWithValue("@Index", playIndex)
-            cmd.Parameters.AddWithValue("@IsMCPlay", isMC)
             cmd.ExecuteNonQuery()
-        Next
 
-        'Insert Game_Roster
-        For x = 0 To dsPPState.Tables("Game_Roster").Rows.Count - 1
-            row = dsPPState.Tables("Game_Roster").Rows(x)
-            roster_club = GetColumnValue(dsPPState, row, "Game_Roster", "ClubCode")
-            roster_uni = GetColumnValue(dsPPState, row, "Game_Roster", "UniformNumber")
-            roster_gsis_id = GetColumnValue(dsPPState, row, "Game_Roster", "GSISPlayerId")
-            roster_name = GetColumnValue(dsPPState, row, "Game_Roster", "Name")
-            roster_pos = GetColumnValue(dsPPState, row, "Game_Roster", "Position")
-            ' With IsString False this is the raw value. When Position is missing or null it is
-            ' the text "null", which passes through the branches below unchanged.
-            roster_delimPos = GetValue(dsPPState, row, "Game_Roster", "Position", False)
+            'Insert Game
+            cmd = New SqlCommand("p_insertGame", MyConnection)
+            cmd.CommandType = CommandType.StoredProcedure
+            cmd.Parameters.AddWithValue("@GameKey", gameKey)
+            cmd.Parameters.AddWithValue("@HomeClubCode", strHomeClub)
+            cmd.Parameters.AddWithValue("@VisitClubCode", strVisitClub)
+            ' The date goes to the procedure as a datetime, so no culture formats it as text.
+            cmd.Parameters.AddWithValue("@GameDate", CDate(row("GameDate")))
+            cmd.ExecuteNonQuery()
 
-            ' Any position containing QB, in any case, becomes "QB". Otherwise the text is cut
-            ' before the first "/", then "\", then "-", tried in that order. Examples: "qb/wr"
-            ' gives "QB", "OLB/DE" gives "OLB", "T-G" gives "T", and "DE-OLB/LB" gives "DE-OLB"
-            ' because "/" is tried first.
-            If InStr(roster_delimPos, "QB", CompareMethod.Text) <> 0 Then
-                roster_delimPos = "QB"
-            Else
-                posdelimiterPos = InStr(roster_delimPos, "/", CompareMethod.Text)
-                If posdelimiterPos <> 0 Then
-                    roster_delimPos = Microsoft.VisualBasic.Left(roster_delimPos, posdelimiterPos - 1)
+            'Insert Offsets
+            If doesColumnExist(dsPPState, "Game", "NorthOffset") Then
+                cmd = NewOffsetCommand(MyConnection, gameKey, "North", row("NorthOffset"))
+                cmd.ExecuteNonQuery()
+            End If
+            If doesColumnExist(dsPPState, "Game", "SouthOffset") Then
+                cmd = NewOffsetCommand(MyConnection, gameKey, "South", row("SouthOffset"))
+                cmd.ExecuteNonQuery()
+            End If
+            If doesColumnExist(dsPPState, "Game", "EastOffset") Then
+                cmd = NewOffsetCommand(MyConnection, gameKey, "East", row("EastOffset"))
+                cmd.ExecuteNonQuery()
+            End If
+            If doesColumnExist(dsPPState, "Game", "WestOffset") Then
+                cmd = NewOffsetCommand(MyConnection, gameKey, "West", row("WestOffset"))
+                cmd.ExecuteNonQuery()
+            End If
+
+            'Insert Game_Plays
+            For x = 0 To dsPPState.Tables("Game_Plays").Rows.Count - 1
+                row = dsPPState.Tables("Game_Plays").Rows(x)
+                play_id = GetColumnValue(dsPPState, row, "Game_Plays", "PlayId")
+                play_seq = GetColumnValue(dsPPState, row, "Game_Plays", "Sequence")
+                play_type = GetColumnValue(dsPPState, row, "Game_Plays", "PlayType")
+                vi = GetColumnValue(dsPPState, row, "Game_Plays", "VideoType")
+                down = GetColumnValue(dsPPState, row, "Game_Plays", "Down")
+                togo = GetColumnValue(dsPPState, row, "Game_Plays", "YardsToGo")
+                yard_line = GetColumnValue(dsPPState, row, "Game_Plays", "YardLine")
+                play_desc = GetColumnValue(dsPPState, row, "Game_Plays", "PlayDescription")
+                play_clocktime = GetColumnValue(dsPPState, row, "Game_Plays", "ClockTime")
+                play_quarter = GetColumnValue(dsPPState, row, "Game_Plays", "Quarter")
+                play_pc_team = GetColumnValue(dsPPState, row, "Game_Plays", "PossessionTeam")
+                play_pre_pbp = GetColumnValue(dsPPState, row, "Game_Plays", "PrePlayByPlay")
+                play_tod = GetColumnValue(dsPPState, row, "Game_Plays", "TimeOfDay")
+                matched = GetColumnValue(dsPPState, row, "Game_Plays", "MatchedWithImage")
+                ' Columns are inferred as text without a schema. For example, "true" or "1" becomes 1
+                ' and "false" becomes 0, while null stays DBNull.
+                If Not IsDBNull(matched) Then 'convert bit to int
+                    matched = IIf(CBool(matched), 1, 0)
+                End If
+                playIndex = GetColumnValue(dsPPState, row, "Game_Plays", "Index")
+                isMC = GetColumnValue(dsPPState, row, "Game_Plays", "IsMCPlay")
+                If Not IsDBNull(isMC) Then 'convert bit to int
+                    isMC = IIf(CBool(isMC), 1, 0)
+                End If
+                cmd = New SqlCommand("p_insertGame_Play", MyConnection)
+                cmd.CommandType = CommandType.StoredProcedure
+                cmd.Parameters.AddWithValue("@GameKey", gameKey)
+                cmd.Parameters.AddWithValue("@PlayId", play_id)
+                cmd.Parameters.AddWithValue("@Sequence", play_seq)
+                cmd.Parameters.AddWithValue("@PlayType", play_type)
+                cmd.Parameters.AddWithValue("@VideoType", vi)
+                cmd.Parameters.AddWithValue("@Down", down)
+                cmd.Parameters.AddWithValue("@YardsToGo", togo)
+                cmd.Parameters.AddWithValue("@YardLine", yard_line)
+                cmd.Parameters.AddWithValue("@PlayDescription", play_desc)
+                cmd.Parameters.AddWithValue("@ClockTime", play_clocktime)
+                cmd.Parameters.AddWithValue("@Quarter", play_quarter)
+                cmd.Parameters.AddWithValue("@PossessionTeam", play_pc_team)
+                cmd.Parameters.AddWithValue("@PrePlayByPlay", play_pre_pbp)
+                cmd.Parameters.AddWithValue("@TimeOfDay", play_tod)
+                cmd.Parameters.AddWithValue("@MatchedWithImage", matched)
+                cmd.Parameters.AddWithValue("@Index", playIndex)
+                cmd.Parameters.AddWithValue("@IsMCPlay", isMC)
+                cmd.ExecuteNonQuery()
+            Next
+
+            'Insert Game_Roster
+            For x = 0 To dsPPState.Tables("Game_Roster").Rows.Count - 1
+                row = dsPPState.Tables("Game_Roster").Rows(x)
+                roster_club = GetColumnValue(dsPPState, row, "Game_Roster", "ClubCode")
+                roster_uni = GetColumnValue(dsPPState, row, "Game_Roster", "UniformNumber")
+                roster_gsis_id = GetColumnValue(dsPPState, row, "Game_Roster", "GSISPlayerId")
+                roster_name = GetColumnValue(dsPPState, row, "Game_Roster", "Name")
+                roster_pos = GetColumnValue(dsPPState, row, "Game_Roster", "Position")
+                ' A missing or null Position stays DBNull, so DelimitedPos is sent as SQL NULL.
+                roster_delimPos = GetColumnValue(dsPPState, row, "Game_Roster", "Position")
+
+                ' Any position containing QB, in any case, becomes "QB". Otherwise the text is cut
+                ' before the first "/", then "\", then "-", tried in that order. Examples: "qb/wr"
+                ' gives "QB", "OLB/DE" gives "OLB", "T-G" gives "T", and "DE-OLB/LB" gives "DE-OLB"
+                ' because "/" is tried first.
+                If IsDBNull(roster_delimPos) Then
+                ElseIf InStr(roster_delimPos, "QB", CompareMethod.Text) <> 0 Then
+                    roster_delimPos = "QB"
                 Else
-                    posdelimiterPos = InStr(roster_delimPos, "\", CompareMethod.Text)
+                    posdelimiterPos = InStr(roster_delimPos, "/", CompareMethod.Text)
                     If posdelimiterPos <> 0 Then
                         roster_delimPos = Microsoft.VisualBasic.Left(roster_delimPos, posdelimiterPos - 1)
                     Else
-                        posdelimiterPos = InStr(roster_delimPos, "-", CompareMethod.Text)
+                        posdelimiterPos = InStr(roster_delimPos, "\", CompareMethod.Text)
                         If posdelimiterPos <> 0 Then
                             roster_delimPos = Microsoft.VisualBasic.Left(roster_delimPos, posdelimiterPos - 1)
                         Else
-                            ' With no delimiter the whole value is kept, converted to text.
-                            roster_delimPos = CStr(roster_delimPos)
+                            posdelimiterPos = InStr(roster_delimPos, "-", CompareMethod.Text)
+                            If posdelimiterPos <> 0 Then
+                                roster_delimPos = Microsoft.VisualBasic.Left(roster_delimPos, posdelimiterPos - 1)
+                            Else
+                                ' With no delimiter the whole value is kept, converted to text.
+                                roster_delimPos = CStr(roster_delimPos)
+                            End If
                         End If
                     End If
                 End If
-            End If
 
-            roster_status = GetColumnValue(dsPPState, row, "Game_Roster", "Status")
+                roster_status = GetColumnValue(dsPPState, row, "Game_Roster", "Status")
 
-            cmd = New SqlCommand("p_insertGame_Roster", MyConnection)
-            cmd.CommandType = CommandType.StoredProcedure
-            cmd.Parameters.AddWithValue("@GameKey", gameKey)
-            cmd.Parameters.AddWithValue("@ClubCode", roster_club)
-            cmd.Parameters.AddWithValue("@UniformNumber", roster_uni)
-            cmd.Parameters.AddWithValue("@GSISPlayerId", roster_gsis_id)
-            cmd.Parameters.AddWithValue("@Name", roster_name)
-            cmd.Parameters.AddWithValue("@Position", roster_pos)
-            cmd.Parameters.AddWithValue("@DelimitedPos", roster_delimPos)
-            cmd.Parameters.AddWithValue("@Status", roster_status)
-            cmd.ExecuteNonQuery()
-        Next
+                cmd = New SqlCommand("p_insertGame_Roster", MyConnection)
+                cmd.CommandType = CommandType.StoredProcedure
+                cmd.Parameters.AddWithValue("@GameKey", gameKey)
+                cmd.Parameters.AddWithValue("@ClubCode", roster_club)
+                cmd.Parameters.AddWithValue("@UniformNumber", roster_uni)
+                cmd.Parameters.AddWithValue("@GSISPlayerId", roster_gsis_id)
+                cmd.Parameters.AddWithValue("@Name", roster_name)
+                cmd.Parameters.AddWithValue("@Position", roster_pos)
+                cmd.Parameters.AddWithValue("@DelimitedPos", roster_delimPos)
+                cmd.Parameters.AddWithValue("@Status", roster_status)
+                cmd.ExecuteNonQuery()
+            Next
 
-        'Insert Game_Play_Player
-        For x = 0 To dsPPState.Tables("Game_Play_Player").Rows.Count - 1
-            row = dsPPState.Tables("Game_Play_Player").Rows(x)
-            gplayer_playid = GetColumnValue(dsPPState, row, "Game_Play_Player", "PlayId")
-            gplayer_club = GetColumnValue(dsPPState, row, "Game_Play_Player", "ClubCode")
-            gplayer_insert_index = GetColumnValue(dsPPState, row, "Game_Play_Player", "InsertIndex")
-            gplayer_uni = GetColumnValue(dsPPState, row, "Game_Play_Player", "UniformNumber")
-            gplayer_public_id = GetColumnValue(dsPPState, row, "Game_Play_Player", "PlayerId")
-            gplayer_userid = GetColumnValue(dsPPState, row, "Game_Play_Player", "UserId")
-            gplayer_insert_date = GetColumnValue(dsPPState, row, "Game_Play_Player", "InsertDate")
-            ' Null insert dates stay DBNull. Other values are sent as culture-formatted date text,
-            ' as with GameDate.
-            If Not IsDBNull(gplayer_insert_date) Then
-                gplayer_insert_date = CStr(CDate(gplayer_insert_date))
-            End If
-            cmd = New SqlCommand("p_insertGame_Play_Player", MyConnection)
-            cmd.CommandType = CommandType.StoredProcedure
-            cmd.Parameters.AddWithValue("@GameKey", gameKey)
-            cmd.Parameters.AddWithValue("@PlayId", gplayer_playid)
-            cmd.Parameters.AddWithValue("@ClubCode", gplayer_club)
-            cmd.Parameters.AddWithValue("@InsertIndex", gplayer_insert_index)
-            cmd.Parameters.AddWithValue("@UniformNumber", gplayer_uni)
-            cmd.Parameters.AddWithValue("@PlayerId", gplayer_public_id)
-            cmd.Parameters.AddWithValue("@UserId", gplayer_userid)
-            cmd.Parameters.AddWithValue("@InsertDate", gplayer_insert_date)
-            cmd.ExecuteNonQuery()
-        Next
-
-        MyConnection.Close()
+            'Insert Game_Play_Player
+            For x = 0 To dsPPState.Tables("Game_Play_Player").Rows.Count - 1
+                row = dsPPState.Tables("Game_Play_Player").Rows(x)
+                gplayer_playid = GetColumnValue(dsPPState, row, "Game_Play_Player", "PlayId")
+                gplayer_club = GetColumnValue(dsPPState, row, "Game_Play_Player", "ClubCode")
+                gplayer_insert_index = GetColumnValue(dsPPState, row, "Game_Play_Player", "InsertIndex")
+                gplayer_uni = GetColumnValue(dsPPState, row, "Game_Play_Player", "UniformNumber")
+                gplayer_public_id = GetColumnValue(dsPPState, row, "Game_Play_Player", "PlayerId")
+                gplayer_userid = GetColumnValue(dsPPState, row, "Game_Play_Player", "UserId")
+                gplayer_insert_date = GetColumnValue(dsPPState, row, "Game_Play_Player", "InsertDate")
+                ' Null insert dates stay DBNull. Other values are sent as a datetime, as with GameDate.
+                If Not IsDBNull(gplayer_insert_date) Then
+                    gplayer_insert_date = CDate(gplayer_insert_date)
+                End If
+                cmd = New SqlCommand("p_insertGame_Play_Player", MyConnection)
+                cmd.CommandType = CommandType.StoredProcedure
+                cmd.Parameters.AddWithValue("@GameKey", gameKey)
+                cmd.Parameters.AddWithValue("@PlayId", gplayer_playid)
+                cmd.Parameters.AddWithValue("@ClubCode", gplayer_club)
+                cmd.Parameters.AddWithValue("@InsertIndex", gplayer_insert_index)
+                cmd.Parameters.AddWithValue("@UniformNumber", gplayer_uni)
+                cmd.Parameters.AddWithValue("@PlayerId", gplayer_public_id)
+                cmd.Parameters.AddWithValue("@UserId", gplayer_userid)
+                cmd.Parameters.AddWithValue("@InsertDate", gplayer_insert_date)
+                cmd.ExecuteNonQuery()
+            Next
+        Finally
+            MyConnection.Close()
+        End Try
 
         ' Interactive runs report success and stay open. Unattended runs end the process so a
         ' scheduler or shortcut regains control.

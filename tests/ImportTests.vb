@@ -40,7 +40,7 @@ Public Class ImportTests
         ' QB in any case gives QB; else cut before the first "/", else "\", else "-"; else the whole value.
         Assert.Equal({"qb/wr|QB", "DE-OLB/LB|DE-OLB", "G\T|G", "T-G|T", "WR|WR"},
                      Rows("SELECT Position, DelimitedPos FROM Game_Roster ORDER BY UniformNumber"))
-        Assert.Equal({"36|MIA|" & CStr(CDate("2006-09-08")), "58|PIT|NULL"},
+        Assert.Equal({"36|MIA|2006-09-08 00:00:00", "58|PIT|NULL"},
                      Rows("SELECT PlayId, ClubCode, CAST(InsertDate AS text) FROM Game_Play_Player ORDER BY PlayId"))
     End Sub
 
