@@ -40,10 +40,10 @@ Public Class ImportPPXML
         Dim play_id, play_seq, play_type, play_desc, play_quarter, play_clocktime, play_pc_team, play_pre_pbp As Object
         Dim down, togo, yard_line As Object
         Dim play_tod, matched, playIndex, isMC As Object
-        Dim gplayer_club, gplayer_uni, gplayer_playid, gplayer_public_id As Object
+        Dim gplayer_club, gplayer_uni, gplayer_playid, gplayer_player_id As Object
         Dim gplayer_insert_index As Object
         Dim gplayer_insert_date, gplayer_userid As Object
-        Dim vi As Object
+        Dim play_video_type As Object
         Dim dsPPState As DataSet
         Dim row As DataRow
         Dim x As Integer
@@ -121,7 +121,7 @@ Public Class ImportPPXML
                 play_id = GetColumnValue(dsPPState, row, "Game_Plays", "PlayId")
                 play_seq = GetColumnValue(dsPPState, row, "Game_Plays", "Sequence")
                 play_type = GetColumnValue(dsPPState, row, "Game_Plays", "PlayType")
-                vi = GetColumnValue(dsPPState, row, "Game_Plays", "VideoType")
+                play_video_type = GetColumnValue(dsPPState, row, "Game_Plays", "VideoType")
                 down = GetColumnValue(dsPPState, row, "Game_Plays", "Down")
                 togo = GetColumnValue(dsPPState, row, "Game_Plays", "YardsToGo")
                 yard_line = GetColumnValue(dsPPState, row, "Game_Plays", "YardLine")
@@ -148,7 +148,7 @@ Public Class ImportPPXML
                 cmd.Parameters.AddWithValue("@PlayId", play_id)
                 cmd.Parameters.AddWithValue("@Sequence", play_seq)
                 cmd.Parameters.AddWithValue("@PlayType", play_type)
-                cmd.Parameters.AddWithValue("@VideoType", vi)
+                cmd.Parameters.AddWithValue("@VideoType", play_video_type)
                 cmd.Parameters.AddWithValue("@Down", down)
                 cmd.Parameters.AddWithValue("@YardsToGo", togo)
                 cmd.Parameters.AddWithValue("@YardLine", yard_line)
@@ -224,7 +224,7 @@ Public Class ImportPPXML
                 gplayer_club = GetColumnValue(dsPPState, row, "Game_Play_Player", "ClubCode")
                 gplayer_insert_index = GetColumnValue(dsPPState, row, "Game_Play_Player", "InsertIndex")
                 gplayer_uni = GetColumnValue(dsPPState, row, "Game_Play_Player", "UniformNumber")
-                gplayer_public_id = GetColumnValue(dsPPState, row, "Game_Play_Player", "PlayerId")
+                gplayer_player_id = GetColumnValue(dsPPState, row, "Game_Play_Player", "PlayerId")
                 gplayer_userid = GetColumnValue(dsPPState, row, "Game_Play_Player", "UserId")
                 gplayer_insert_date = GetColumnValue(dsPPState, row, "Game_Play_Player", "InsertDate")
                 ' Null insert dates stay DBNull. Other values are sent as a datetime, as with GameDate.
@@ -238,7 +238,7 @@ Public Class ImportPPXML
                 cmd.Parameters.AddWithValue("@ClubCode", gplayer_club)
                 cmd.Parameters.AddWithValue("@InsertIndex", gplayer_insert_index)
                 cmd.Parameters.AddWithValue("@UniformNumber", gplayer_uni)
-                cmd.Parameters.AddWithValue("@PlayerId", gplayer_public_id)
+                cmd.Parameters.AddWithValue("@PlayerId", gplayer_player_id)
                 cmd.Parameters.AddWithValue("@UserId", gplayer_userid)
                 cmd.Parameters.AddWithValue("@InsertDate", gplayer_insert_date)
                 cmd.ExecuteNonQuery()
